@@ -27,4 +27,17 @@ Public Enum SerializationType As Integer
     None
     CustomDataSerialization
     StreamingSerialization
+    Utc
+    LocalClientUtcServer
+End Enum
+
+''' <summary>
+''' Tells the reader of a DbParameterDescriptor which form the parameter value takes on the
+''' stream. Written as an Int32.
+''' </summary>
+Public Enum ParameterValueType As Integer
+    DBNull
+    [Nothing]
+    Exception
+    Normal
 End Enum
