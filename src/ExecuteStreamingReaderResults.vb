@@ -39,9 +39,7 @@ Public Class ExecuteStreamingReaderResults
     End Sub
 
 	Protected Overrides Sub WriteDataToStreamCore(ByVal writer As System.IO.BinaryWriter, ByVal dataSourceKey As String)
-        ' Nothing is written unless the data source uses StreamingSerialization.
-        If RequestProcessor.GetSerializationType(dataSourceKey) = SerializationType.StreamingSerialization Then
-
+        ' The rows are streamed whatever the data source's serialization type.
             ' A False return flags the failure to the client without passing any exception
             ' details.
             If Not StreamingDataSerializer.SerializeDataSet(_returnReader, writer) Then
@@ -55,7 +53,6 @@ Public Class ExecuteStreamingReaderResults
 
             SetOutputParameters(_returnCommand)
 
-        End If
 
     End Sub
 

@@ -618,8 +618,8 @@ Public NotInheritable Class RequestProcessor
 #Region " Transaction Management Methods "
 
     ''' <summary>
-    ''' Passes Nothing as the raw request, so any peer forwarding in Commit or Rollback sends no
-    ''' request bytes.
+    ''' This overload counts as a server request, so a missing transaction fails locally and is
+    ''' never forwarded.
     ''' </summary>
     Public Shared Function HandleTransactionAction(ByVal params As TransactionActionParams, ByVal clientGuid As Guid, ByVal dataSourceKey As String) As TransactionActionResults
 
@@ -659,12 +659,13 @@ Public NotInheritable Class RequestProcessor
 
 				Case TransactionAction.Commit
 					' Commit checks for the transaction locally first and forwards to peers only
-					' when it is missing.
+					' when it is missing and the request did not come from a peer.
 					If Not dsi.Transactions.ContainsKey(clientGuid.ToString() & params.TransactionKey) Then
 						' A transaction is required, but one doesn't exist, so throw an error
 						' locally or on another server
 						Dim wasHandled As Boolean
 
+						If Not isServerRequest Then
 						For Each server In OtherServers
 							_RequestForwarder(rawRequest, server, newResponse, wasHandled)
 							If wasHandled Then
@@ -672,6 +673,7 @@ Public NotInheritable Class RequestProcessor
 
 							End If
 						Next
+						End If
 
 						Throw New InvalidOperationException("The transaction could not be committed because the transaction has not been started.")
 
@@ -689,12 +691,13 @@ Public NotInheritable Class RequestProcessor
 
 				Case TransactionAction.Rollback
 					' Rollback checks for the transaction locally first and forwards to peers only
-					' when it is missing.
+					' when it is missing and the request did not come from a peer.
 					If Not dsi.Transactions.ContainsKey(clientGuid.ToString() & params.TransactionKey) Then
 						' A transaction is required, but one doesn't exist, so throw an error
 						' locally or on another server
 						Dim wasHandled As Boolean
 
+						If Not isServerRequest Then
 						For Each server In OtherServers
 							_RequestForwarder(rawRequest, server, newResponse, wasHandled)
 							If wasHandled Then
@@ -702,6 +705,7 @@ Public NotInheritable Class RequestProcessor
 
 							End If
 						Next
+						End If
 
 						Throw New InvalidOperationException("The transaction could not be rolled back because the transaction has not been started.")
 

@@ -41,19 +41,29 @@ Public Module Host
         Return stream.ToArray()
     End Function
 
+    Public Function ReaderOf(bytes() As Byte) As BinaryReader
+        Return New BinaryReader(New MemoryStream(bytes))
+    End Function
+
     ''' <summary>
-    ''' The client writes the request, the server reads and serves it, writes the results, and
+    ''' The client writes the request, the server serves its bytes and writes the results, and
     ''' the client reads them back.
     ''' </summary>
-    Public Function Send(Of TResults)(request As BaseParams, serve As Func(Of BinaryReader, BaseResults), receive As Func(Of BinaryReader, String, TResults)) As TResults
-        Dim results As BaseResults = serve(New BinaryReader(New MemoryStream(ToBytes(Sub(w) request.WriteDataToStream(w, Key)))))
-        Return receive(New BinaryReader(New MemoryStream(ToBytes(Sub(w) results.WriteDataToStream(w, Key)))), Key)
+    Public Function Send(Of TResults)(request As BaseParams, serve As Func(Of Byte(), BaseResults), receive As Func(Of BinaryReader, String, TResults)) As TResults
+        Dim results As BaseResults = serve(ToBytes(Sub(w) request.WriteDataToStream(w, Key)))
+        Return receive(ReaderOf(ToBytes(Sub(w) results.WriteDataToStream(w, Key))), Key)
     End Function
 
     Public Function NonQuery(command As DbCommandDescriptor) As ExecuteNonQueryResults
         Return Send(New ExecuteNonQueryParams(command, Key),
-                    Function(r) RequestProcessor.ExecuteNonQuery(ExecuteNonQueryParams.CreateFromStream(r, Key), Client, Key),
+                    Function(raw) RequestProcessor.ExecuteNonQuery(ExecuteNonQueryParams.CreateFromStream(ReaderOf(raw), Key), Client, Key),
                     AddressOf ExecuteNonQueryResults.CreateFromStream)
+    End Function
+
+    Public Function Transaction(transactionKey As String, action As TransactionAction, Optional level As IsolationLevel = IsolationLevel.ReadCommitted) As TransactionActionResults
+        Return Send(New TransactionActionParams(Key, transactionKey, action, level),
+                    Function(raw) RequestProcessor.HandleTransactionAction(TransactionActionParams.CreateFromStream(ReaderOf(raw), Key), Client, Key),
+                    AddressOf TransactionActionResults.CreateFromStream)
     End Function
 
 End Module
