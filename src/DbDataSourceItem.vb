@@ -89,11 +89,17 @@ Namespace Global.VelmeNex.StrataFrame.Data
         End Sub
 
         ''' <summary>
-        ''' Runs on a connection of its own, which closes when the reader is closed.
+        ''' Runs on a connection of its own, which closes when the reader is closed, or at once
+        ''' when the command fails.
         ''' </summary>
         Public Function ExecuteReader(ByVal command As DbCommand) As IDataReader
             command.Connection = OpenConnection()
-            Return command.ExecuteReader(CommandBehavior.CloseConnection)
+            Try
+                Return command.ExecuteReader(CommandBehavior.CloseConnection)
+            Catch
+                command.Connection.Dispose()
+                Throw
+            End Try
         End Function
 
         ''' <summary>
@@ -105,18 +111,20 @@ Namespace Global.VelmeNex.StrataFrame.Data
         End Function
 
         Public Function ExecuteNonQuery(ByVal command As DbCommand, ByVal isTransactional As Boolean, ByVal transactionKey As String) As Integer
-            PrepareCommand(command, isTransactional, transactionKey)
-            Try
-                Return command.ExecuteNonQuery()
-            Finally
-                If Not isTransactional Then command.Connection.Dispose()
-            End Try
+            Return Execute(command, isTransactional, transactionKey, Function(c) c.ExecuteNonQuery())
         End Function
 
         Public Function ExecuteScalar(ByVal command As DbCommand, ByVal isTransactional As Boolean, ByVal transactionKey As String) As Object
+            Return Execute(command, isTransactional, transactionKey, Function(c) c.ExecuteScalar())
+        End Function
+
+        ''' <summary>
+        ''' Runs the command and closes a connection that it opened for it.
+        ''' </summary>
+        Private Function Execute(Of T)(ByVal command As DbCommand, ByVal isTransactional As Boolean, ByVal transactionKey As String, ByVal run As Func(Of DbCommand, T)) As T
             PrepareCommand(command, isTransactional, transactionKey)
             Try
-                Return command.ExecuteScalar()
+                Return run(command)
             Finally
                 If Not isTransactional Then command.Connection.Dispose()
             End Try
@@ -154,10 +162,14 @@ Namespace Global.VelmeNex.StrataFrame.Data
 
         Public Sub TransactionBegin(ByVal transactionKey As String, ByVal isolationLevel As IsolationLevel)
             Dim connection As DbConnection = OpenConnection()
-            If Not _Transactions.TryAdd(transactionKey, connection.BeginTransaction(isolationLevel)) Then
+            Try
+                If Not _Transactions.TryAdd(transactionKey, connection.BeginTransaction(isolationLevel)) Then
+                    Throw New InvalidOperationException("The transaction '" & transactionKey & "' has already been started.")
+                End If
+            Catch
                 connection.Dispose()
-                Throw New InvalidOperationException("The transaction '" & transactionKey & "' has already been started.")
-            End If
+                Throw
+            End Try
         End Sub
 
         Public Sub TransactionCommit(ByVal transactionKey As String)
