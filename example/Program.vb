@@ -11,6 +11,9 @@ Imports VelmeNex.StrataFrame.Data.Enterprise
 Module Program
 
     Sub Main(ByVal args() As String)
+        ' Npgsql takes DateTime parameters as SQL Server's provider does, before the first connection
+        AppContext.SetSwitch("Npgsql.EnableLegacyTimestampBehavior", True)
+
         ' The host: one DbDataSourceItem and one transaction timeout per configured data source
         Dim sources() As ServerDataSourceInfo = ServerDataSourceInfo.GetAllConfiguredDataSources(AppContext.BaseDirectory)
         For Each info As ServerDataSourceInfo In sources

@@ -344,6 +344,7 @@ Public Class EnterpriseDataReader
     ''' <returns>The boolean value at the given ordinal.</returns>
     ''' <remarks></remarks>
     Public Function GetBoolean(ByVal i As Integer) As Boolean Implements System.Data.IDataReader.GetBoolean
+        If TypeOf Item(i) Is System.Text.Json.JsonElement Then Return DirectCast(Item(i), System.Text.Json.JsonElement).GetBoolean()
         Return CBool(Item(i))
     End Function
 
@@ -443,6 +444,7 @@ Public Class EnterpriseDataReader
     End Function
 
     Public Function GetGuid(ByVal i As Integer) As System.Guid Implements System.Data.IDataReader.GetGuid
+        If TypeOf Item(i) Is System.Text.Json.JsonElement Then Return DirectCast(Item(i), System.Text.Json.JsonElement).GetGuid()
         Return CType(Item(i), Guid)
     End Function
 

@@ -40,19 +40,18 @@ Public Class ExecuteStreamingReaderResults
 
 	Protected Overrides Sub WriteDataToStreamCore(ByVal writer As System.IO.BinaryWriter, ByVal dataSourceKey As String)
         ' The rows are streamed whatever the data source's serialization type.
-            ' A False return flags the failure to the client without passing any exception
-            ' details.
-            If Not StreamingDataSerializer.SerializeDataSet(_returnReader, writer) Then
-                ' An error occurred, so pass the exception to the client (note that we pass a blank exception)
-                SetException(Nothing)
-            End If
+        ' A False return flags the failure to the client without passing any exception
+        ' details.
+        If Not StreamingDataSerializer.SerializeDataSet(_returnReader, writer) Then
+            ' An error occurred, so pass the exception to the client (note that we pass a blank exception)
+            SetException(Nothing)
+        End If
 
-            ' Output parameters are filled only once the reader is closed, so this close must come
-            ' before SetOutputParameters.
-            _returnReader.Close()
+        ' Output parameters are filled only once the reader is closed, so this close must come
+        ' before SetOutputParameters.
+        _returnReader.Close()
 
-            SetOutputParameters(_returnCommand)
-
+        SetOutputParameters(_returnCommand)
 
     End Sub
 

@@ -666,13 +666,13 @@ Public NotInheritable Class RequestProcessor
 						Dim wasHandled As Boolean
 
 						If Not isServerRequest Then
-						For Each server In OtherServers
-							_RequestForwarder(rawRequest, server, newResponse, wasHandled)
-							If wasHandled Then
-								Return TransactionActionResults.CreateFromStream(_ReaderCreator(New MemoryStream(newResponse), params.RemoteDataSource), dataSourceKey)
+							For Each server In OtherServers
+								_RequestForwarder(rawRequest, server, newResponse, wasHandled)
+								If wasHandled Then
+									Return TransactionActionResults.CreateFromStream(_ReaderCreator(New MemoryStream(newResponse), params.RemoteDataSource), dataSourceKey)
 
-							End If
-						Next
+								End If
+							Next
 						End If
 
 						Throw New InvalidOperationException("The transaction could not be committed because the transaction has not been started.")
@@ -698,13 +698,13 @@ Public NotInheritable Class RequestProcessor
 						Dim wasHandled As Boolean
 
 						If Not isServerRequest Then
-						For Each server In OtherServers
-							_RequestForwarder(rawRequest, server, newResponse, wasHandled)
-							If wasHandled Then
-								Return TransactionActionResults.CreateFromStream(_ReaderCreator(New MemoryStream(newResponse), params.RemoteDataSource), dataSourceKey)
+							For Each server In OtherServers
+								_RequestForwarder(rawRequest, server, newResponse, wasHandled)
+								If wasHandled Then
+									Return TransactionActionResults.CreateFromStream(_ReaderCreator(New MemoryStream(newResponse), params.RemoteDataSource), dataSourceKey)
 
-							End If
-						Next
+								End If
+							Next
 						End If
 
 						Throw New InvalidOperationException("The transaction could not be rolled back because the transaction has not been started.")

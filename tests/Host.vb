@@ -12,6 +12,8 @@ Public Module Host
     Public ReadOnly Item As DbDataSourceItem = Register()
 
     Private Function Register() As DbDataSourceItem
+        ' Npgsql takes DateTime parameters as SQL Server's provider does, before the first connection
+        AppContext.SetSwitch("Npgsql.EnableLegacyTimestampBehavior", True)
         Dim source As New DbDataSourceItem(Key, Info.ConnectionString, NpgsqlFactory.Instance)
         DataBasics.DataSources(Key) = source
         RequestProcessor.TransactionTimeouts(Key) = Info.TransactionTimeout

@@ -29,13 +29,15 @@ Public Class RequestProcessorTests
 
     <Fact>
     Public Sub ExecuteNonQuery_InsertsTheRow()
-        Sql("DROP TABLE IF EXISTS nq; CREATE TABLE nq (id int, name text)")
+        Sql("DROP TABLE IF EXISTS nq; CREATE TABLE nq (id int, name text, at timestamptz)")
 
-        Dim results = NonQuery(Describe("INSERT INTO nq VALUES (@id, @name)", Nothing, New NpgsqlParameter("id", 7), New NpgsqlParameter("name", "seven")))
+        Dim results = NonQuery(Describe("INSERT INTO nq VALUES (@id, @name, @at)", Nothing, New NpgsqlParameter("id", 7), New NpgsqlParameter("name", "seven"),
+                                        New NpgsqlParameter("at", DbType.DateTime) With {.Value = New Date(2026, 5, 6, 7, 8, 9)}))
 
         Assert.False(results.ExceptionThrown)
         Assert.Equal(1, results.RecordsAffected)
         Assert.Equal("seven", CStr(Sql("SELECT name FROM nq WHERE id = 7")))
+        Assert.Equal("2026-05-06 07:08:09", CStr(Sql("SELECT to_char(at, 'YYYY-MM-DD HH24:MI:SS') FROM nq WHERE id = 7")))
     End Sub
 
     <Fact>
@@ -57,9 +59,9 @@ Public Class RequestProcessorTests
         Sql("DROP TABLE IF EXISTS rd; CREATE TABLE rd (id int, name text, note text, at timestamp);" &
             "INSERT INTO rd VALUES (1, 'one', NULL, '2026-01-02 03:04:05'), (2, 'two', 'x', '2026-06-07 08:09:10')")
 
-        Dim rows As EnterpriseDataReader = Reader("SELECT id, name, note, at FROM rd ORDER BY id").ReturnReader
+        Dim rows As EnterpriseDataReader = Reader("SELECT id, name, note, at, id = 1 AS first, md5(name)::uuid AS code FROM rd ORDER BY id").ReturnReader
 
-        Assert.Equal(4, rows.FieldCount)
+        Assert.Equal(6, rows.FieldCount)
         Assert.Equal("name", rows.GetName(1))
         Assert.Equal(3, rows.GetOrdinal("AT"))
         Assert.True(rows.Read())
@@ -67,7 +69,10 @@ Public Class RequestProcessorTests
         Assert.Equal("one", rows.GetString(1))
         Assert.True(rows.IsDBNull(2))
         Assert.Equal(New Date(2026, 1, 2, 3, 4, 5), rows.GetDateTime(3))
+        Assert.True(rows.GetBoolean(4))
+        Assert.Equal(New Guid("f97c5d29-941b-fb1b-2fda-b0874906ab82"), rows.GetGuid(5))
         Assert.True(rows.Read())
+        Assert.False(rows.GetBoolean(4))
         Assert.Equal("x", CStr(rows("note")))
         Assert.False(rows.Read())
     End Sub
@@ -80,12 +85,13 @@ Public Class RequestProcessorTests
         RequestProcessor.SetSerializationType(Key, type)
         Dim output As New NpgsqlParameter("total", DbType.Int32) With {.Direction = ParameterDirection.Output}
 
-        Dim results = Send(New ExecuteDataTableParams(Describe("SELECT n, n * 10 AS total FROM (VALUES (1), (2)) v(n)", Nothing, output), Key),
+        Dim results = Send(New ExecuteDataTableParams(Describe("SELECT n, n * 10 AS total, DATE '2026-03-04' + n AS d FROM (VALUES (1), (2)) v(n)", Nothing, output), Key),
                            Function(raw) RequestProcessor.ExecuteDataTable(ExecuteDataTableParams.CreateFromStream(ReaderOf(raw), Key), Key),
                            AddressOf ExecuteDataTableResults.CreateFromStream)
 
         Assert.Equal(2, results.ReturnTable.Rows.Count)
         Assert.Equal(20, CInt(results.ReturnTable.Rows(1)("total")))
+        Assert.Equal(New Date(2026, 3, 6), results.ReturnTable.Rows(1)("d"))
         Assert.Equal(10, CInt(results.GetOutputParameters().Single().Value))
     End Sub
 

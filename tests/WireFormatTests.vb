@@ -17,14 +17,23 @@ Public Class DbCommandDescriptorTests
             {DbType.UInt16, 16US}, {DbType.UInt32, 32UI}, {DbType.UInt64, 64UL},
             {DbType.String, "text"}, {DbType.AnsiString, "ansi"}, {DbType.AnsiStringFixedLength, "fixed"},
             {DbType.StringFixedLength, "nfixed"}, {DbType.Xml, "<a/>"}}
-        Dim command As New NpgsqlCommand("SELECT 1") With {.CommandTimeout = 17}
+        ' Npgsql refuses these kinds on its parameters and gives some others back as another kind (Byte
+        ' as Int16, DateTime2 as DateTime ...), so the client sets every kind on the descriptors
+        Dim refused() As DbType = {DbType.SByte, DbType.UInt16, DbType.UInt32, DbType.UInt64}
+        ' The host's Item comes first: it sets Npgsql's timestamp switch before any DateTime parameter is made
+        Dim command As DbCommand = Item.CreateBlankDbCommand()
+        command.CommandText = "SELECT 1"
+        command.CommandTimeout = 17
         For Each pair In values
-            command.Parameters.Add(New NpgsqlParameter("p" & pair.Key.ToString(), pair.Value) With {.DbType = pair.Key, .Size = 9, .Direction = ParameterDirection.InputOutput})
+            command.Parameters.Add(New NpgsqlParameter("p" & pair.Key.ToString(), pair.Value) With {.DbType = If(refused.Contains(pair.Key), DbType.Object, pair.Key), .Size = 9, .Direction = ParameterDirection.InputOutput})
         Next
         command.Parameters.Add(New NpgsqlParameter("null", DbType.Int32) With {.Value = DBNull.Value})
         command.Parameters.Add(New NpgsqlParameter("nothing", DbType.String))
         command.Parameters.Add(New NpgsqlParameter("error", New InvalidOperationException("boom")) With {.DbType = DbType.Object})
         Dim request As New ExecuteNonQueryParams(New DbCommandDescriptor(command, True, "tx", Item), wireKey)
+        For Each pair In values
+            request.Command.GetParameters().Single(Function(d) d.ParameterName = "p" & pair.Key.ToString()).DbType = pair.Key
+        Next
 
         Dim received = ExecuteNonQueryParams.CreateFromStream(ReaderOf(ToBytes(Sub(w) request.WriteDataToStream(w, wireKey))), wireKey).Command
         Dim server As DbCommand = Item.CreateBlankDbCommand()
@@ -40,8 +49,11 @@ Public Class DbCommandDescriptorTests
         Assert.Equal("SELECT 1", server.CommandText)
         Assert.Equal(17, server.CommandTimeout)
         For Each pair In values
+            Dim descriptor = received.GetParameters().Single(Function(d) d.ParameterName = "p" & pair.Key.ToString())
+            Assert.Equal(pair.Key, descriptor.DbType)
+            Assert.Equal(Of Object)(pair.Value, descriptor.Value)
             Dim parameter As DbParameter = server.Parameters("p" & pair.Key.ToString())
-            Assert.Equal(pair.Key, parameter.DbType)
+            Assert.Equal(command.Parameters("p" & pair.Key.ToString()).DbType, parameter.DbType)
             Assert.Equal(ParameterDirection.InputOutput, parameter.Direction)
             Assert.Equal(Of Object)(pair.Value, parameter.Value)
             Assert.Equal(If(TypeOf pair.Value Is String AndAlso pair.Key <> DbType.Xml, 9, 0), parameter.Size)
