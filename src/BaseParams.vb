@@ -122,8 +122,8 @@ Public MustInherit Class BaseResults
         If serializationType = SerializationType.StreamingSerialization Then
             ReadDataFromStreamCore(reader, dataSourceKey)
 
-            ' This is checked only on the streaming path. The non-streaming path always reads
-            ' the parameter list.
+            ' This is checked only on the streaming path, by the writer as well. The non-streaming
+            ' path always reads the parameter list.
             If Me.SupportsOutputParameters() Then
                 ' The loop bound is inclusive, so a count of 3 runs 0 to 2. A count of 0 gives
                 ' -1, so nothing is read and the result is an empty array, not Nothing.
@@ -154,7 +154,7 @@ Public MustInherit Class BaseResults
     ''' </summary>
     Public Overridable ReadOnly Property SupportsOutputParameters() As Boolean
         Get
-            ' Defaults to True. Only the streaming read path consults it.
+            ' Defaults to True. Only the streaming path consults it.
             Return True
         End Get
     End Property
@@ -213,7 +213,9 @@ Public MustInherit Class BaseResults
             WriteDataToStreamCore(writer, dataSourceKey)
 
             If Not _ExceptionThrown Then
-                If _OutputParameters IsNot Nothing Then
+                If Not Me.SupportsOutputParameters() Then
+                    ' The reader skips them too, so nothing is written.
+                ElseIf _OutputParameters IsNot Nothing Then
                     writer.Write(_OutputParameters.Length)
                     For Each prmDesc As DbParameterDescriptor In _OutputParameters
                         prmDesc.WriteDataToStream(writer, dataSourceKey)

@@ -204,7 +204,7 @@ Public NotInheritable Class CustomDataSerializer
             Case DbType.SByte : Return GetType(Short)
             Case DbType.UInt16 : Return GetType(UInt16)
             Case DbType.UInt32 : Return GetType(UInt32)
-            Case DbType.UInt64 : Return GetType(Long)
+            Case DbType.UInt64 : Return GetType(UInt64)
             Case DbType.Guid : Return GetType(Guid)
             Case Else : Throw New EnterpriseServerMessageException("The specified DbType '" & fieldType.ToString() & "' is not supported for custom serialization.")
         End Select

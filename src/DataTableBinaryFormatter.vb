@@ -4,8 +4,10 @@ Public Class DataTableBinaryFormatter
   ''' <param name="dbType">Any System.Data.DbType.</param>
   Private Shared Function GetTypeFromDbType(ByVal dbType As System.Data.DbType) As System.Type
     Select Case dbType
-      Case System.Data.DbType.String, System.Data.DbType.StringFixedLength
+      Case System.Data.DbType.String
         Return GetType(System.String)
+      Case System.Data.DbType.StringFixedLength
+        Return GetType(System.Char)
       Case System.Data.DbType.Int16
         Return GetType(System.Int16)
       Case System.Data.DbType.Int32

@@ -142,8 +142,8 @@ Public Class DbParameterDescriptor
     Parameter.Direction = _Direction
     Parameter.ParameterName = _ParameterName
 
-    ' only set Size for string types
-    If _DbType = System.Data.DbType.AnsiString OrElse _DbType = System.Data.DbType.AnsiStringFixedLength OrElse _DbType = System.Data.DbType.[String] OrElse _DbType = System.Data.DbType.StringFixedLength Then
+    ' only set Size for string and binary types
+    If _DbType = System.Data.DbType.Binary OrElse _DbType = System.Data.DbType.AnsiString OrElse _DbType = System.Data.DbType.AnsiStringFixedLength OrElse _DbType = System.Data.DbType.[String] OrElse _DbType = System.Data.DbType.StringFixedLength Then
       Parameter.Size = _Size
     End If
 
@@ -220,14 +220,17 @@ Public Class DbParameterDescriptor
                 ' just read the date value and return
                 dp._Value = New DateTime(reader.ReadInt64)
               Case Else
+                Dim ticks As Long = reader.ReadInt64
                 Try
-                  dp._Value = TimeZone.CurrentTimeZone.ToLocalTime(New DateTime(reader.ReadInt64))
+                  dp._Value = TimeZone.CurrentTimeZone.ToLocalTime(New DateTime(ticks))
                 Catch
-                  dp._Value = New DateTime(reader.ReadInt64)
+                  dp._Value = New DateTime(ticks)
                 End Try
             End Select
           Case System.Data.DbType.Xml
             dp._Value = reader.ReadString
+          Case System.Data.DbType.DateTimeOffset
+            dp._Value = New DateTimeOffset(reader.ReadInt64, New TimeSpan(reader.ReadInt64))
         End Select
     End Select
 
@@ -306,6 +309,9 @@ Public Class DbParameterDescriptor
           writer.Write(CUInt(_Value))
         Case System.Data.DbType.UInt64
           writer.Write(CULng(_Value))
+        Case System.Data.DbType.DateTimeOffset
+          writer.Write(CType(_Value, DateTimeOffset).Ticks)
+          writer.Write(CType(_Value, DateTimeOffset).Offset.Ticks)
       End Select
     End If
   End Sub

@@ -214,7 +214,7 @@ Public Class EnterpriseDataReader
                         Case DataType._DateTime
                             ' Dates travel as invariant-culture text, so the client's and
                             ' server's culture settings do not change how they are parsed.
-                            evEDR._Data(i).Add(evEDR._FieldNames(j), Date.Parse(Reader.ReadString(), System.Globalization.DateTimeFormatInfo.InvariantInfo))
+                            evEDR._Data(i).Add(evEDR._FieldNames(j), Date.Parse(Reader.ReadString(), System.Globalization.DateTimeFormatInfo.InvariantInfo, System.Globalization.DateTimeStyles.RoundtripKind))
                         Case DataType._Decimal
                             evEDR._Data(i).Add(evEDR._FieldNames(j), Reader.ReadDecimal)
                         Case DataType._Double
@@ -292,9 +292,8 @@ Public Class EnterpriseDataReader
                             Writer.Write(CType(_Data(i).Item(_FieldNames(j)), Byte()).Length)
                             Writer.Write(CType(_Data(i).Item(_FieldNames(j)), Byte()))
                         Case DataType._DateTime
-                            ' The invariant general format keeps whole seconds only. For
-                            ' example, 14:03:07.250 arrives as 14:03:07.
-                            Writer.Write(CDate(_Data(i).Item(_FieldNames(j))).ToString(System.Globalization.DateTimeFormatInfo.InvariantInfo))
+                            ' The round-trip format keeps the fractions of a second and the kind.
+                            Writer.Write(CDate(_Data(i).Item(_FieldNames(j))).ToString("o", System.Globalization.DateTimeFormatInfo.InvariantInfo))
                         Case DataType._Decimal
                             Writer.Write(CDec(_Data(i).Item(_FieldNames(j))))
                         Case DataType._Double
@@ -370,11 +369,13 @@ Public Class EnterpriseDataReader
     ''' <remarks></remarks>
     Public Function GetBytes(ByVal i As Integer, ByVal fieldOffset As Long, ByVal buffer() As Byte, ByVal bufferoffset As Integer, ByVal length As Integer) As Long Implements System.Data.IDataReader.GetBytes
 
-        ' Array.Copy throws if fieldOffset plus length runs past the field or the buffer. The
-        ' return value counts from fieldOffset to the end of the field; for example, a
-        ' 100-byte field at offset 40 returns 60.
+        ' A Nothing buffer gives the field's length. Otherwise at most the bytes left after
+        ' fieldOffset are copied and their count returned; for example, a 100-byte field at
+        ' offset 40 with a length of 80 returns 60.
+        If buffer Is Nothing Then Return CType(Item(i), Byte()).Length
+        length = CInt(Math.Min(length, CType(Item(i), Byte()).Length - fieldOffset))
         Array.Copy(CType(Item(i), Byte()), fieldOffset, buffer, bufferoffset, length)
-        Return CType(Item(i), Byte()).Length - fieldOffset
+        Return length
 
     End Function
 
@@ -400,8 +401,10 @@ Public Class EnterpriseDataReader
     ''' <remarks></remarks>
     Public Function GetChars(ByVal i As Integer, ByVal fieldoffset As Long, ByVal buffer() As Char, ByVal bufferoffset As Integer, ByVal length As Integer) As Long Implements System.Data.IDataReader.GetChars
 
+        If buffer Is Nothing Then Return CType(Item(i), Char()).Length
+        length = CInt(Math.Min(length, CType(Item(i), Char()).Length - fieldoffset))
         Array.Copy(CType(Item(i), Char()), fieldoffset, buffer, bufferoffset, length)
-        Return CType(Item(i), Char()).Length - fieldoffset
+        Return length
 
     End Function
 

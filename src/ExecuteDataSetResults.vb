@@ -80,13 +80,15 @@ Public Class ExecuteDataSetResults
     End Sub
 
     ''' <summary>
-    ''' Serializes the whole reader into memory now, so the data is held until it is written.
+    ''' Serializes the whole reader into memory now and closes it, so the data is held until it
+    ''' is written.
     ''' </summary>
     Public Sub SetReturnDataForCustomSerialization(reader As IDataReader)
 
         'no streaming, build m memory stream
 
         _returnData = CustomDataSerializer.SerializeDataSet(reader)
+        reader.Close()
 
 
     End Sub

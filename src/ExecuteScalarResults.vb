@@ -25,8 +25,8 @@ Public Class ExecuteScalarResults
             Dim lValueBytes As Byte() = reader.ReadBytes(lValueLength)
             Dim valueString As String = System.Text.Encoding.UTF8.GetString(lValueBytes)
             ' Deserializing to Object yields a JsonElement rather than the original type, so
-            ' callers receive JSON-shaped data.
-            _ReturnValue = System.Text.Json.JsonSerializer.Deserialize(Of Object)(valueString)
+            ' callers receive JSON-shaped data. JSON null stands for DBNull.Value.
+            _ReturnValue = If(System.Text.Json.JsonSerializer.Deserialize(Of Object)(valueString), DBNull.Value)
         Else
             _ReturnValue = Nothing
         End If
@@ -54,12 +54,12 @@ Public Class ExecuteScalarResults
 
     Protected Overrides Sub WriteDataToStreamCore(writer As BinaryWriter, dataSourceKey As String)
         ' Only Nothing takes the False flag. DBNull.Value is not Nothing, so it goes through
-        ' the JSON branch.
+        ' the JSON branch as JSON null.
         If _ReturnValue Is Nothing Then
             writer.Write(False)
         Else
             writer.Write(True)
-            Dim valueString As String = System.Text.Json.JsonSerializer.Serialize(_ReturnValue)
+            Dim valueString As String = System.Text.Json.JsonSerializer.Serialize(If(_ReturnValue Is DBNull.Value, Nothing, _ReturnValue))
             Dim valueBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(valueString)
             ' The length counts UTF-8 bytes, not characters, and it must precede the bytes so
             ' the reader can size ReadBytes.

@@ -166,6 +166,10 @@ Public Class ExecuteStreamingReaderReader
 
             ' Check to see if another result set or record follows this one
             If Not _reader.ReadBoolean() Then
+                ' The last set is followed by an error flag, True when NextResult failed
+                If _reader.ReadBoolean() Then
+                    Throw New EnterpriseDataSourceException("An error occurred while streaming the data to the client.", Helpers.DeserializeException(_reader))
+                End If
                 Return False
             End If
 		Else

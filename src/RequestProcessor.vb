@@ -99,6 +99,7 @@ Public NotInheritable Class RequestProcessor
 			End If
 
 			' Remove the timer from our list
+			If _TransactionTimers.ContainsKey(t.TransKey) Then _TransactionTimers.Item(t.TransKey).Dispose()
 			_TransactionTimers.Remove(t.TransKey)
 
 		End SyncLock
@@ -683,9 +684,10 @@ Public NotInheritable Class RequestProcessor
 
 					' Turn off the timer for the transaction
 					SyncLock _TransactionTimers
-						' The timer is stopped before removal so its callback cannot roll back a
-						' transaction that has just been committed.
-						_TransactionTimers.Item(clientGuid.ToString() & params.TransactionKey).Change(-1, -1)
+						' The timer is disposed before removal so its callback cannot roll back a
+						' transaction that has just been committed. A timer that has fired already
+						' removed itself.
+						If _TransactionTimers.ContainsKey(clientGuid.ToString() & params.TransactionKey) Then _TransactionTimers.Item(clientGuid.ToString() & params.TransactionKey).Dispose()
 						_TransactionTimers.Remove(clientGuid.ToString() & params.TransactionKey)
 					End SyncLock
 
@@ -715,9 +717,10 @@ Public NotInheritable Class RequestProcessor
 
 					' Turn off the timer for the transaction
 					SyncLock _TransactionTimers
-						' The timer is stopped before removal so its callback cannot act on a
-						' transaction that has already been rolled back.
-						_TransactionTimers.Item(clientGuid.ToString() & params.TransactionKey).Change(-1, -1)
+						' The timer is disposed before removal so its callback cannot act on a
+						' transaction that has already been rolled back. A timer that has fired
+						' already removed itself.
+						If _TransactionTimers.ContainsKey(clientGuid.ToString() & params.TransactionKey) Then _TransactionTimers.Item(clientGuid.ToString() & params.TransactionKey).Dispose()
 						_TransactionTimers.Remove(clientGuid.ToString() & params.TransactionKey)
 					End SyncLock
 

@@ -112,7 +112,7 @@ Public Class StreamingDataSerializer
             Case DbType.UInt32
                 Return GetType(UInt32)
             Case DbType.UInt64
-                Return GetType(Int64)
+                Return GetType(UInt64)
             Case DbType.Guid
                 Return GetType(Guid)
             Case Else

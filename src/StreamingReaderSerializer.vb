@@ -104,7 +104,7 @@ Public Class StreamingReaderSerializer
             Case DbType.UInt32
                 Return GetType(UInt32)
             Case DbType.UInt64
-                Return GetType(Int64)
+                Return GetType(UInt64)
             Case DbType.Guid
                 Return GetType(Guid)
             Case Else
@@ -299,7 +299,8 @@ Public Class StreamingReaderSerializer
 
     ''' <summary>
     ''' Writes every result set, each followed by a Boolean that is True when another set
-    ''' follows, then a closing False. Returns False as soon as a set ends with a read error.
+    ''' follows, then a closing False. Returns False as soon as a set ends with a read error
+    ''' or NextResult fails.
     ''' </summary>
     Public Function SerializeData(reader As IDataReader, writer As BinaryWriter) As Boolean
         Dim fCallNext As Boolean = True
@@ -315,6 +316,7 @@ Public Class StreamingReaderSerializer
                 writer.Write(False)
                 writer.Write(True)
                 Helpers.SerializeException(writer, ex)
+                Return False
             End Try
             writer.Write(fCallNext)
         Loop While fCallNext

@@ -52,12 +52,13 @@ Public Class RequestProcessorTests
     Public Sub ExecuteScalar_GivesFirstColumnOfFirstRow_OrNothing()
         Assert.Equal("42", Scalar("SELECT n, 'x' FROM (VALUES (42), (7)) v(n)").ReturnValue.ToString())
         Assert.Null(Scalar("SELECT 1 WHERE false").ReturnValue)
+        Assert.Same(DBNull.Value, Scalar("SELECT NULL").ReturnValue)
     End Sub
 
     <Fact>
     Public Sub ExecuteReader_GivesTheRowsToTheClientsReader()
         Sql("DROP TABLE IF EXISTS rd; CREATE TABLE rd (id int, name text, note text, at timestamp);" &
-            "INSERT INTO rd VALUES (1, 'one', NULL, '2026-01-02 03:04:05'), (2, 'two', 'x', '2026-06-07 08:09:10')")
+            "INSERT INTO rd VALUES (1, 'one', NULL, '2026-01-02 03:04:05'), (2, 'two', 'x', '2026-06-07 08:09:10.25')")
 
         Dim rows As EnterpriseDataReader = Reader("SELECT id, name, note, at, id = 1 AS first, md5(name)::uuid AS code FROM rd ORDER BY id").ReturnReader
 
@@ -73,6 +74,7 @@ Public Class RequestProcessorTests
         Assert.Equal(New Guid("f97c5d29-941b-fb1b-2fda-b0874906ab82"), rows.GetGuid(5))
         Assert.True(rows.Read())
         Assert.False(rows.GetBoolean(4))
+        Assert.Equal(New Date(2026, 6, 7, 8, 9, 10, 250), rows.GetDateTime(3))
         Assert.Equal("x", CStr(rows("note")))
         Assert.False(rows.Read())
     End Sub
@@ -110,6 +112,9 @@ Public Class RequestProcessorTests
         Assert.Equal(2, results.ReturnSet.Tables(0).Rows.Count)
         Assert.Equal("x", CStr(results.ReturnSet.Tables(1).Rows(0)("b")))
         Assert.Equal(3, CInt(results.ReturnSet.Tables(1).Rows(0)("c")))
+        Dim reader As IDataReader = Item.ExecuteReader(New NpgsqlCommand("SELECT 1"))
+        Call New ExecuteDataSetResults().SetReturnDataForCustomSerialization(reader)
+        Assert.True(reader.IsClosed)
     End Sub
 
     <Theory>
@@ -117,10 +122,14 @@ Public Class RequestProcessorTests
     <InlineData(SerializationType.StreamingSerialization)>
     Public Sub ExecuteStreamingReader_ReadsEveryResultSet(type As SerializationType)
         RequestProcessor.SetSerializationType(Key, type)
+        Dim wire As BinaryReader = Nothing
 
         Dim data = Send(New ExecuteStreamingReaderParams(Describe("SELECT 1 AS a UNION ALL SELECT 2; SELECT 'x' AS b", Nothing), Key),
                         Function(raw) RequestProcessor.ExecuteStreamingReader(ExecuteStreamingReaderParams.CreateFromStream(ReaderOf(raw), Key), Key),
-                        AddressOf ExecuteStreamingReaderResults.CreateFromStream).ReturnData
+                        Function(r As BinaryReader, k As String)
+                            wire = r
+                            Return ExecuteStreamingReaderResults.CreateFromStream(r, k)
+                        End Function).ReturnData
 
         Assert.True(data.NextResultSet())
         Assert.True(data.Read())
@@ -133,6 +142,7 @@ Public Class RequestProcessorTests
         Assert.Equal("x", data.GetValue(Of String)("b"))
         Assert.False(data.Read())
         Assert.False(data.NextResultSet())
+        Assert.Equal(wire.BaseStream.Length, wire.BaseStream.Position)
     End Sub
 
     <Fact>

@@ -13,7 +13,8 @@ Friend Module Sample
         first.Rows.Add(2, 20, DBNull.Value, Guid.Empty, New Byte() {})
         Dim second = data.Tables.Add("second")
         second.Columns.Add("at", GetType(Date))
-        second.Rows.Add(New Date(2026, 5, 6, 7, 8, 9))
+        second.Columns.Add("big", GetType(UInt64))
+        second.Rows.Add(New Date(2026, 5, 6, 7, 8, 9), UInt64.MaxValue)
         Return data
     End Function
 
@@ -133,6 +134,10 @@ Public Class EnterpriseDataReaderTests
         Assert.Throws(Of IndexOutOfRangeException)(Function() rows.GetOrdinal("missing"))
         Assert.Throws(Of InvalidOperationException)(Function() rows("name"))
         Assert.True(rows.Read())
+        Assert.Equal(1L, rows.GetBytes(8, 0, Nothing, 0, 0))
+        Dim chunk(3) As Byte
+        Assert.Equal(1L, rows.GetBytes(8, 0, chunk, 0, 4))
+        Assert.Equal(CByte(7), chunk(0))
         Assert.Equal(table.Rows(0).ItemArray.Take(9), Enumerable.Range(0, 9).Select(Function(i) rows.GetValue(i)))
         Assert.Equal("true", CStr(rows("flag").GetRawText()))
         Assert.False(rows.Read())
@@ -153,6 +158,17 @@ Public Class ExecuteStreamingReaderReaderTests
         Assert.True(data.NextResultSet())
         Assert.True(data.Read())
         Assert.Throws(Of EnterpriseDataSourceException)(Function() data.GetValue(Of Integer)("missing"))
+    End Sub
+
+    <Fact>
+    Public Sub NextResultFailingOnTheServer_GivesEnterpriseDataSourceException()
+        Dim data As New ExecuteStreamingReaderReader(ReaderOf(ToBytes(Sub(w) StreamingDataSerializer.SerializeDataSet(Item.ExecuteReader(New NpgsqlCommand("SELECT 1 AS a; SELECT 1 / 0")), w))))
+
+        Assert.True(data.NextResultSet())
+        Assert.True(data.Read())
+        Assert.False(data.Read())
+        Dim ex = Assert.Throws(Of EnterpriseDataSourceException)(Function() data.NextResultSet())
+        Assert.Contains("division by zero", ex.InnerException.Message)
     End Sub
 
 End Class

@@ -10,6 +10,7 @@ Public Class DbCommandDescriptorTests
             {DbType.Binary, New Byte() {1, 2, 3}}, {DbType.Guid, New Guid("0f8fad5b-d9cb-469f-a165-70867728950e")},
             {DbType.Date, New Date(2026, 3, 4)}, {DbType.DateTime, New Date(2026, 3, 4, 5, 6, 7)},
             {DbType.Time, New Date(1, 1, 1, 8, 9, 10)}, {DbType.DateTime2, New Date(2026, 12, 31, 23, 59, 59)},
+            {DbType.DateTimeOffset, New DateTimeOffset(2026, 3, 4, 5, 6, 7, TimeSpan.FromHours(2))},
             {DbType.Boolean, True}, {DbType.Byte, CByte(200)}, {DbType.SByte, CSByte(-8)},
             {DbType.Decimal, 12.5D}, {DbType.Currency, 3.25D}, {DbType.VarNumeric, 1.5D},
             {DbType.Double, 2.5R}, {DbType.Single, 1.25F},
@@ -57,7 +58,7 @@ Public Class DbCommandDescriptorTests
             Assert.Equal(command.Parameters(name).DbType, parameter.DbType)
             Assert.Equal(ParameterDirection.InputOutput, parameter.Direction)
             Assert.Equal(Of Object)(pair.Value, parameter.Value)
-            Assert.Equal(If(TypeOf pair.Value Is String AndAlso pair.Key <> DbType.Xml, 9, 0), parameter.Size)
+            Assert.Equal(If(TypeOf pair.Value Is Byte() OrElse TypeOf pair.Value Is String AndAlso pair.Key <> DbType.Xml, 9, 0), parameter.Size)
         Next
         Assert.Same(DBNull.Value, server.Parameters("null").Value)
         Assert.Null(server.Parameters("nothing").Value)
