@@ -246,7 +246,7 @@ Public NotInheritable Class RequestProcessor
 
             For Each ParamValue As DbParameterDescriptor In params.Command.GetParameters()
                 p = Item.CreateBlankDbParameter()
-                ParamValue.SetPropertiesOnParameter(p, item)
+                ParamValue.SetPropertiesOnParameter(p, Item)
                 Command.Parameters.Add(p)
             Next
 
@@ -272,7 +272,7 @@ Public NotInheritable Class RequestProcessor
 
                 Case Else
                     ' Execute the query
-                    Results.SetReturnSet(item.GetDataSet(Command))
+                    Results.SetReturnSet(Item.GetDataSet(Command))
 
                     ' Set the output parameters
                     Results.SetOutputParameters(Command)
@@ -307,7 +307,7 @@ Public NotInheritable Class RequestProcessor
 
             For Each ParamValue As DbParameterDescriptor In params.Command.GetParameters()
                 p = Item.CreateBlankDbParameter()
-                ParamValue.SetPropertiesOnParameter(p, item)
+                ParamValue.SetPropertiesOnParameter(p, Item)
                 Command.Parameters.Add(p)
             Next
 
@@ -370,7 +370,7 @@ Public NotInheritable Class RequestProcessor
 			Results.SetException(ex)
 		End Try
 
-        Return results
+        Return Results
 
     End Function
     ''' <summary>
@@ -486,7 +486,7 @@ Public NotInheritable Class RequestProcessor
             ' Execute the query
             ' Merge the clientId with the key to make it a client/transaction specific key
             If params.Command.IsTransactional AndAlso
-                    Not Item.Transactions.ContainsKey($"{clientId.ToString()}{params.Command.TransactionKey}") Then
+                    Not Item.Transactions.ContainsKey($"{clientId}{params.Command.TransactionKey}") Then
 
                 Dim wasHandled As Boolean
 
@@ -508,10 +508,10 @@ Public NotInheritable Class RequestProcessor
 
             ' The reader is closed right after being stored because output parameters are only
             ' filled once it is closed.
-            reader = Item.ExecuteReader(Command, params.Command.IsTransactional, $"{clientId.ToString()}{params.Command.TransactionKey}")
+            reader = Item.ExecuteReader(Command, params.Command.IsTransactional, $"{clientId}{params.Command.TransactionKey}")
 
             ' Store the reader in the results
-            results.SetReturnReader(reader)
+            Results.SetReturnReader(reader)
 
             ' Getting the reader closed so that the DataSource is populated with the OutputParameters
             reader.Close()
@@ -578,7 +578,7 @@ Public NotInheritable Class RequestProcessor
             ' Execute the query
 			' Merge the clientId with the key to make it a client/transaction specific key
 			If params.Command.IsTransactional AndAlso
-					Not Item.Transactions.ContainsKey($"{clientId.ToString()}{params.Command.TransactionKey}") Then
+					Not Item.Transactions.ContainsKey($"{clientId}{params.Command.TransactionKey}") Then
 
 				Dim wasHandled As Boolean
 
@@ -601,7 +601,7 @@ Public NotInheritable Class RequestProcessor
 
             ' Runs inside the client's transaction when the command is transactional, using the
             ' same combined key that was checked above.
-            results.SetReturnValue(Item.ExecuteScalar(Command, params.Command.IsTransactional, $"{clientId.ToString()}{params.Command.TransactionKey}"))
+            Results.SetReturnValue(Item.ExecuteScalar(Command, params.Command.IsTransactional, $"{clientId}{params.Command.TransactionKey}"))
 
             ' Set the output parameters
             Results.SetOutputParameters(Command)
@@ -644,18 +644,18 @@ Public NotInheritable Class RequestProcessor
 			Select Case params.Action
 				Case TransactionAction.Begin
 					' Start the transaction using the specified IsolationLevel
-                    Dim dsKey As String = clientGuid.ToString() & params.TransactionKey
-                    dsi.TransactionBegin(dsKey, params.IsolationLevel)
+                    Dim transKey As String = clientGuid.ToString() & params.TransactionKey
+                    dsi.TransactionBegin(transKey, params.IsolationLevel)
 
 					' Create a timer to rollback the transaction if it isn't committed or rolled back within the timeout period
 					' Specify that the timer expects the transactionKey as the state
-                    Dim t As New TransactionCleanupParams(params.RemoteDataSource, dsKey)
+                    Dim t As New TransactionCleanupParams(params.RemoteDataSource, transKey)
 
 					SyncLock _TransactionTimers
-						' Timeout seconds become ticks at 10,000,000 per second; for example, 30
-						' gives 300,000,000 ticks. A period of -1 ms makes the timer fire once.
+						' Timeout seconds become ticks; for example, 30 gives 300,000,000 ticks. An
+						' infinite period makes the timer fire once.
 						' Adding a key that is already present throws ArgumentException.
-						_TransactionTimers.Add(t.TransKey, New System.Threading.Timer(New System.Threading.TimerCallback(AddressOf CleanupTransaction), t, New TimeSpan(_TransactionTimeouts(params.RemoteDataSource) * 10000000L), New TimeSpan(0, 0, 0, 0, -1)))
+						_TransactionTimers.Add(t.TransKey, New System.Threading.Timer(New System.Threading.TimerCallback(AddressOf CleanupTransaction), t, New TimeSpan(_TransactionTimeouts(params.RemoteDataSource) * TimeSpan.TicksPerSecond), System.Threading.Timeout.InfiniteTimeSpan))
 					End SyncLock
 
 				Case TransactionAction.Commit
@@ -730,7 +730,7 @@ Public NotInheritable Class RequestProcessor
 			Results.SetException(ex)
 		End Try
 
-        Return results
+        Return Results
 
 	End Function
 
