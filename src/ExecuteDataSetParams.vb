@@ -17,7 +17,7 @@ Public Class ExecuteDataSetParams
     ''' The command descriptor and data source key are held by BaseParams. This class adds no
     ''' state of its own.
     ''' </summary>
-    Public Sub New(ByVal Command As Data.Enterprise.DbCommandDescriptor, ByVal RemoteDataSourceKey As String)
+    Public Sub New(ByVal Command As DbCommandDescriptor, ByVal RemoteDataSourceKey As String)
         MyBase.New(Command, RemoteDataSourceKey)
     End Sub
 
@@ -36,9 +36,9 @@ Public Class ExecuteDataSetParams
     ''' produced it.
     ''' </summary>
     Public Shared Function CreateFromStream(ByVal Reader As System.IO.BinaryReader, ByVal dataSourceKey As String) As ExecuteDataSetParams
-        Dim lResults As New ExecuteDataSetParams
-        lResults.ReadDataFromStream(Reader, dataSourceKey)
-        Return lResults
+        Dim lParams As New ExecuteDataSetParams
+        lParams.ReadDataFromStream(Reader, dataSourceKey)
+        Return lParams
     End Function
 
     ''' <summary>

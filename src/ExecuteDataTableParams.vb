@@ -9,7 +9,7 @@ Public Class ExecuteDataTableParams
 
     End Sub
 
-    Public Sub New(ByVal Command As Data.Enterprise.DbCommandDescriptor, ByVal RemoteDataSourceKey As String)
+    Public Sub New(ByVal Command As DbCommandDescriptor, ByVal RemoteDataSourceKey As String)
         MyBase.New(Command, RemoteDataSourceKey)
     End Sub
 
@@ -22,9 +22,9 @@ Public Class ExecuteDataTableParams
         MyBase.ReadDataFromStream(Reader, DataSourceKey)
     End Sub
     Public Shared Function CreateFromStream(ByVal Reader As System.IO.BinaryReader, ByVal dataSourceKey As String) As ExecuteDataTableParams
-        Dim lResults As New ExecuteDataTableParams
-        lResults.ReadDataFromStream(Reader, dataSourceKey)
-        Return lResults
+        Dim lParams As New ExecuteDataTableParams
+        lParams.ReadDataFromStream(Reader, dataSourceKey)
+        Return lParams
     End Function
 
     ''' <summary>
