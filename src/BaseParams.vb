@@ -127,8 +127,8 @@ Public MustInherit Class BaseResults
             If Me.SupportsOutputParameters() Then
                 ' The loop bound is inclusive, so a count of 3 runs 0 to 2. A count of 0 gives
                 ' -1, so nothing is read and the result is an empty array, not Nothing.
-                Dim outputParametersCount As Integer = reader.ReadInt32() - 1
-                For pmtIndex As Integer = 0 To outputParametersCount
+                Dim lastOutputParameterIndex As Integer = reader.ReadInt32() - 1
+                For pmtIndex As Integer = 0 To lastOutputParameterIndex
                     outputParams.Add(DbParameterDescriptor.ReadDataFromStream(reader, dataSourceKey))
                 Next
                 _OutputParameters = outputParams.ToArray()
@@ -136,8 +136,8 @@ Public MustInherit Class BaseResults
 
             Return True
         Else
-            Dim outputParametersCount As Integer = reader.ReadInt32() - 1
-            For pmtIndex As Integer = 0 To outputParametersCount
+            Dim lastOutputParameterIndex As Integer = reader.ReadInt32() - 1
+            For pmtIndex As Integer = 0 To lastOutputParameterIndex
                 outputParams.Add(DbParameterDescriptor.ReadDataFromStream(reader, dataSourceKey))
             Next
             _OutputParameters = outputParams.ToArray

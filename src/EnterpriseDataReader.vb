@@ -172,57 +172,57 @@ Public Class EnterpriseDataReader
     ''' </summary>
     Friend Shared Function ReadDataFromStream(ByVal Reader As System.IO.BinaryReader) As EnterpriseDataReader
 
-        Dim evEDR As New EnterpriseDataReader
+        Dim lDataReader As New EnterpriseDataReader
 
         'Start by getting the number of records affected.
-        evEDR._RecordsAffected = Reader.ReadInt32()
+        lDataReader._RecordsAffected = Reader.ReadInt32()
 
         'Now get the field names.
-        Dim lFieldCount As Integer = Reader.ReadInt32() - 1
+        Dim lLastFieldIndex As Integer = Reader.ReadInt32() - 1
         ' A count of N becomes N - 1 so the loop covers 0 to N - 1. A count of 0 gives -1, and
         ' the loop body never runs.
-        For i As Integer = 0 To lFieldCount
-            evEDR._FieldNames.Add(i, Reader.ReadString())
+        For i As Integer = 0 To lLastFieldIndex
+            lDataReader._FieldNames.Add(i, Reader.ReadString())
         Next
 
         'Now get the data types.
-        Dim lDataCount As Integer = Reader.ReadInt32() - 1
-        For i As Integer = 0 To lDataCount
+        Dim lLastTypeIndex As Integer = Reader.ReadInt32() - 1
+        For i As Integer = 0 To lLastTypeIndex
             ' The byte is cast to DataType without validation.
-            evEDR._DataTypes.Add(i, CType(Reader.ReadByte(), DataType))
+            lDataReader._DataTypes.Add(i, CType(Reader.ReadByte(), DataType))
         Next
 
         'Now get the actual data.
-        Dim lRecordCount As Integer = Reader.ReadInt32() - 1
+        Dim lLastRecordIndex As Integer = Reader.ReadInt32() - 1
         ' Each row is read as one value per type code, in ordinal order. This relies on the
         ' type count equalling the field count.
-        For i As Integer = 0 To lRecordCount
+        For i As Integer = 0 To lLastRecordIndex
             'Create a Field Name/Data/Type array.
-            evEDR._Data.Add(New CaseInsensitiveDictionary(Of Object))
+            lDataReader._Data.Add(New CaseInsensitiveDictionary(Of Object))
 
             'Now add the records.
-            For j As Integer = 0 To evEDR._DataTypes.Count - 1
+            For j As Integer = 0 To lDataReader._DataTypes.Count - 1
                 ' A False flag stands for DBNull, and no payload bytes follow it.
                 If Reader.ReadBoolean() Then
-                    Select Case evEDR._DataTypes(j)
+                    Select Case lDataReader._DataTypes(j)
                         Case DataType._Byte
-                            evEDR._Data(i).Add(evEDR._FieldNames(j), Reader.ReadByte)
+                            lDataReader._Data(i).Add(lDataReader._FieldNames(j), Reader.ReadByte)
                         Case DataType._ByteArray
                             ' Byte arrays are prefixed with their Int32 length, so ReadBytes
                             ' knows how many bytes belong to this value.
-                            evEDR._Data(i).Add(evEDR._FieldNames(j), Reader.ReadBytes(Reader.ReadInt32()))
+                            lDataReader._Data(i).Add(lDataReader._FieldNames(j), Reader.ReadBytes(Reader.ReadInt32()))
                         Case DataType._DateTime
                             ' Dates travel as invariant-culture text, so the client's and
                             ' server's culture settings do not change how they are parsed.
-                            evEDR._Data(i).Add(evEDR._FieldNames(j), Date.Parse(Reader.ReadString(), System.Globalization.DateTimeFormatInfo.InvariantInfo, System.Globalization.DateTimeStyles.RoundtripKind))
+                            lDataReader._Data(i).Add(lDataReader._FieldNames(j), Date.Parse(Reader.ReadString(), System.Globalization.DateTimeFormatInfo.InvariantInfo, System.Globalization.DateTimeStyles.RoundtripKind))
                         Case DataType._Decimal
-                            evEDR._Data(i).Add(evEDR._FieldNames(j), Reader.ReadDecimal)
+                            lDataReader._Data(i).Add(lDataReader._FieldNames(j), Reader.ReadDecimal)
                         Case DataType._Double
-                            evEDR._Data(i).Add(evEDR._FieldNames(j), Reader.ReadDouble)
+                            lDataReader._Data(i).Add(lDataReader._FieldNames(j), Reader.ReadDouble)
                         Case DataType._Integer
-                            evEDR._Data(i).Add(evEDR._FieldNames(j), Reader.ReadInt32)
+                            lDataReader._Data(i).Add(lDataReader._FieldNames(j), Reader.ReadInt32)
                         Case DataType._Long
-                            evEDR._Data(i).Add(evEDR._FieldNames(j), Reader.ReadInt64)
+                            lDataReader._Data(i).Add(lDataReader._FieldNames(j), Reader.ReadInt64)
                         Case DataType._Object
                             'We use Json serialization for objects.  We need to get the length of the serialized object first.
                             Dim lLength As Integer = Reader.ReadInt32()
@@ -230,26 +230,26 @@ Public Class EnterpriseDataReader
                             Dim valueString As String = System.Text.Encoding.UTF8.GetString(lJson)
                             ' Deserializing to Object yields a JsonElement rather than the
                             ' type that was written, or Nothing for JSON null.
-                            evEDR._Data(i).Add(evEDR._FieldNames(j), System.Text.Json.JsonSerializer.Deserialize(Of Object)(valueString))
+                            lDataReader._Data(i).Add(lDataReader._FieldNames(j), System.Text.Json.JsonSerializer.Deserialize(Of Object)(valueString))
                         Case DataType._Short
-                            evEDR._Data(i).Add(evEDR._FieldNames(j), Reader.ReadInt16)
+                            lDataReader._Data(i).Add(lDataReader._FieldNames(j), Reader.ReadInt16)
                         Case DataType._Single
-                            evEDR._Data(i).Add(evEDR._FieldNames(j), Reader.ReadSingle)
+                            lDataReader._Data(i).Add(lDataReader._FieldNames(j), Reader.ReadSingle)
                         Case DataType._String
-                            evEDR._Data(i).Add(evEDR._FieldNames(j), Reader.ReadString)
+                            lDataReader._Data(i).Add(lDataReader._FieldNames(j), Reader.ReadString)
                         Case DataType._TimeSpan
                             ' Time spans travel as Int64 ticks. For example, 1.5 seconds is
                             ' 15,000,000 ticks.
-                            evEDR._Data(i).Add(evEDR._FieldNames(j), New TimeSpan(Reader.ReadInt64))
+                            lDataReader._Data(i).Add(lDataReader._FieldNames(j), New TimeSpan(Reader.ReadInt64))
                     End Select
                 Else
-                    evEDR._Data(i).Add(evEDR._FieldNames(j), DBNull.Value)
+                    lDataReader._Data(i).Add(lDataReader._FieldNames(j), DBNull.Value)
                 End If
             Next
 
         Next
 
-        Return evEDR
+        Return lDataReader
 
     End Function
     ''' <summary>
