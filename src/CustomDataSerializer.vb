@@ -168,7 +168,7 @@ Public NotInheritable Class CustomDataSerializer
             Case DbType.Int32 : writer.Write(CInt(val))
             Case DbType.Int64 : writer.Write(CLng(val))
             ' An Int32 length prefix comes before the bytes, as ReadBinaryValue expects.
-            Case DbType.Binary : Dim valueLength As Integer = DirectCast(val, Byte()).Length : writer.Write(valueLength) : writer.Write(DirectCast(val, Byte()))
+            Case DbType.Binary : writer.Write(DirectCast(val, Byte()).Length) : writer.Write(DirectCast(val, Byte()))
             Case DbType.Date, DbType.DateTime : writer.Write(CDate(val).Ticks)
             Case DbType.Boolean : writer.Write(CBool(val))
             Case DbType.Byte : writer.Write(CByte(val))

@@ -94,14 +94,14 @@ Public Class DataTableBinaryFormatter
     Dim dt As System.Data.DataTable = New System.Data.DataTable(br.ReadString())
 
     ' get the number of columns
-    Dim iCol As Integer = br.ReadInt32()
-    If iCol < 0 Then
+    Dim colCount As Integer = br.ReadInt32()
+    If colCount < 0 Then
       Throw New EnterpriseServerMessageException("The serialized DataTable contains an invalid column count.")
     End If
     Dim cols As List(Of SerializingColumnInfo) = New List(Of SerializingColumnInfo)()
 
     ' loop through each column
-    For c As Integer = 0 To iCol - 1
+    For c As Integer = 0 To colCount - 1
       ' get the name
       Dim strName As String = br.ReadString()
 
@@ -119,10 +119,10 @@ Public Class DataTableBinaryFormatter
     Next
 
     ' get the number of rows
-    Dim iRow As Integer = br.ReadInt32()
+    Dim rowCount As Integer = br.ReadInt32()
 
     ' loop through each row
-    For r As Integer = 0 To iRow - 1
+    For r As Integer = 0 To rowCount - 1
       ' create a row
       Dim rw As System.Data.DataRow = dt.NewRow()
 
@@ -324,9 +324,7 @@ Public Class DataTableBinaryFormatter
       Case System.Data.DbType.Int64
         Return reader.ReadInt64()
       Case System.Data.DbType.Binary
-        Dim len As Integer = reader.ReadInt32()
-
-        Return reader.ReadBytes(len)
+        Return reader.ReadBytes(reader.ReadInt32())
       Case System.Data.DbType.Date, System.Data.DbType.DateTime
         Return New Date(reader.ReadInt64())
       Case System.Data.DbType.Boolean

@@ -46,8 +46,6 @@ Public Class ExecuteStreamingReaderReader
             Return Nothing
         End If
 
-        Dim length As Integer
-
         ' The cases must mirror the writer's order and sizes for each DbType, otherwise every
         ' later field in the stream is misread.
         Select Case dbType
@@ -65,8 +63,7 @@ Public Class ExecuteStreamingReaderReader
                 Return _reader.ReadInt64()
 
             Case DbType.Binary
-                length = _reader.ReadInt32()
-                Return ReadByteArray(length)
+                Return ReadByteArray(_reader.ReadInt32())
 
             ' The value is a raw tick count, so the result has DateTimeKind.Unspecified whatever
             ' kind was written.

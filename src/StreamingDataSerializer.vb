@@ -137,8 +137,7 @@ Public Class StreamingDataSerializer
                 Case DbType.Int64
                     Return reader.ReadInt64
                 Case DbType.Binary
-                    Dim length As Integer = reader.ReadInt32
-                    Return ReadByteArray(reader, length)
+                    Return ReadByteArray(reader, reader.ReadInt32)
                 Case DbType.Date, DbType.DateTime
                     ' Only ticks are sent, so DateTimeKind is not kept and the values come back as
                     ' Unspecified.
@@ -302,9 +301,9 @@ Public Class StreamingDataSerializer
                 Case DbType.Int64
                     writer.Write(CLng(fieldValue))
                 Case DbType.Binary
-                    Dim bary() As Byte = CType(fieldValue, Byte())
-                    writer.Write(bary.Length)
-                    writer.Write(bary)
+                    Dim bytes() As Byte = CType(fieldValue, Byte())
+                    writer.Write(bytes.Length)
+                    writer.Write(bytes)
                 Case DbType.Date, DbType.DateTime
                     writer.Write(CDate(fieldValue).Ticks)
                 Case DbType.Boolean

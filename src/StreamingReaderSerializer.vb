@@ -132,8 +132,7 @@ Public Class StreamingReaderSerializer
                 Return reader.ReadInt64()
 
             Case DbType.Binary
-                Dim length As Integer = reader.ReadInt32()
-                Return reader.ReadBytes(length)
+                Return reader.ReadBytes(reader.ReadInt32())
 
             Case DbType.Date, DbType.DateTime
                 Return New DateTime(reader.ReadInt64())
@@ -180,8 +179,7 @@ Public Class StreamingReaderSerializer
 
         Dim columns = New List(Of SerializingColumnInfo)(reader.FieldCount)
         For i As Integer = 0 To reader.FieldCount - 1
-            Dim columnName As String = reader.GetName(i)
-            bw.Write(columnName)
+            bw.Write(reader.GetName(i))
 
             Dim dbType = GetDbTypeFromType(reader.GetFieldType(i))
             bw.Write(CInt(dbType))
@@ -191,9 +189,9 @@ Public Class StreamingReaderSerializer
 
         ' Only Read failures are caught and written into the stream; a failure from GetValue
         ' or a value conversion propagates to the caller.
-        Dim readCall As Boolean
+        Dim readSuccessful As Boolean
         Try
-            readCall = reader.Read()
+            readSuccessful = reader.Read()
         Catch ex As Exception
             ' Error layout: False ends the rows and True says an exception follows. Rows
             ' already written stay in the stream, and the method returns False.
@@ -204,8 +202,8 @@ Public Class StreamingReaderSerializer
         End Try
 
         Do
-            bw.Write(readCall)
-            If Not readCall Then
+            bw.Write(readSuccessful)
+            If Not readSuccessful Then
                 Exit Do
             End If
 
@@ -214,7 +212,7 @@ Public Class StreamingReaderSerializer
             Next
 
             Try
-                readCall = reader.Read()
+                readSuccessful = reader.Read()
             Catch ex As Exception
                 bw.Write(False)
                 bw.Write(True)
@@ -230,10 +228,10 @@ Public Class StreamingReaderSerializer
     End Function
 
     Private Sub WriteFieldValue(writer As BinaryWriter, reader As IDataReader, col As SerializingColumnInfo)
-        Dim oValue As Object = reader.GetValue(col.Index)
+        Dim fieldValue As Object = reader.GetValue(col.Index)
         ' A null field is only the True flag with no value bytes, so a reader must check the
         ' flag before reading a value.
-        Dim isNull As Boolean = oValue Is Nothing OrElse oValue Is DBNull.Value
+        Dim isNull As Boolean = fieldValue Is Nothing OrElse fieldValue Is DBNull.Value
         writer.Write(isNull)
         If Not isNull Then
             ' Every DbType that GetDbTypeFromType returns has a case here. A new type needs a
@@ -241,19 +239,19 @@ Public Class StreamingReaderSerializer
             Select Case col.DbType
                 Case DbType.String, DbType.StringFixedLength
                     ' BinaryWriter prefixes the string with its UTF-8 byte length.
-                    writer.Write(CStr(oValue))
+                    writer.Write(CStr(fieldValue))
 
                 Case DbType.Int16
-                    writer.Write(CShort(oValue))
+                    writer.Write(CShort(fieldValue))
 
                 Case DbType.Int32
-                    writer.Write(CInt(oValue))
+                    writer.Write(CInt(fieldValue))
 
                 Case DbType.Int64
-                    writer.Write(CLng(oValue))
+                    writer.Write(CLng(fieldValue))
 
                 Case DbType.Binary
-                    Dim bytes As Byte() = DirectCast(oValue, Byte())
+                    Dim bytes As Byte() = DirectCast(fieldValue, Byte())
                     ' Write(Byte()) writes no length, so the Int32 length goes first. Example:
                     ' 3 bytes take 4 + 3 = 7 bytes.
                     writer.Write(bytes.Length)
@@ -261,38 +259,38 @@ Public Class StreamingReaderSerializer
 
                 Case DbType.Date, DbType.DateTime
                     ' Only Ticks are written, so the DateTimeKind is not carried.
-                    writer.Write(CDate(oValue).Ticks)
+                    writer.Write(CDate(fieldValue).Ticks)
 
                 Case DbType.Boolean
-                    writer.Write(CBool(oValue))
+                    writer.Write(CBool(fieldValue))
 
                 Case DbType.Byte
-                    writer.Write(CByte(oValue))
+                    writer.Write(CByte(fieldValue))
 
                 Case DbType.Decimal
-                    writer.Write(CDec(oValue))
+                    writer.Write(CDec(fieldValue))
 
                 Case DbType.Double
-                    writer.Write(CDbl(oValue))
+                    writer.Write(CDbl(fieldValue))
 
                 Case DbType.Single
-                    writer.Write(CSng(oValue))
+                    writer.Write(CSng(fieldValue))
 
                 Case DbType.SByte
-                    writer.Write(CSByte(oValue))
+                    writer.Write(CSByte(fieldValue))
 
                 Case DbType.UInt16
-                    writer.Write(CUShort(oValue))
+                    writer.Write(CUShort(fieldValue))
 
                 Case DbType.UInt32
-                    writer.Write(CUInt(oValue))
+                    writer.Write(CUInt(fieldValue))
 
                 Case DbType.UInt64
-                    writer.Write(CULng(oValue))
+                    writer.Write(CULng(fieldValue))
 
                 Case DbType.Guid
                     ' Always 16 bytes, so no length prefix is needed.
-                    writer.Write(CType(oValue, Guid).ToByteArray())
+                    writer.Write(CType(fieldValue, Guid).ToByteArray())
             End Select
         End If
     End Sub
@@ -303,23 +301,23 @@ Public Class StreamingReaderSerializer
     ''' or NextResult fails.
     ''' </summary>
     Public Function SerializeData(reader As IDataReader, writer As BinaryWriter) As Boolean
-        Dim fCallNext As Boolean = True
+        Dim readResultSuccessful As Boolean = True
         Do
-            If fCallNext AndAlso Not WriteCurrentResultSetToStream(writer, reader) Then
+            If readResultSuccessful AndAlso Not WriteCurrentResultSetToStream(writer, reader) Then
                 Return False
             End If
 
             'write out if we have another result set
             Try
-                fCallNext = reader.NextResult()
+                readResultSuccessful = reader.NextResult()
             Catch ex As Exception
                 writer.Write(False)
                 writer.Write(True)
                 Helpers.SerializeException(writer, ex)
                 Return False
             End Try
-            writer.Write(fCallNext)
-        Loop While fCallNext
+            writer.Write(readResultSuccessful)
+        Loop While readResultSuccessful
 
         'this is to protect against overwriting more data at the end
         writer.Write(False)
